@@ -43,8 +43,9 @@ Public Class Form1
     End Function
     Private Delegate Function EnumChildProcCallback(ByVal hWnd As IntPtr, ByVal lParam As Integer) As Boolean
     Public Declare Function IsWindowVisible Lib "user32" (ByVal hwnd As IntPtr) As Integer
-    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1%, ByVal hWnd2%, ByVal lpsz1$, ByVal lpsz2$) As IntPtr
-    Private Declare Function FindWindow% Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String)
+    ' The names are passed in only (LPStr): vbNullString cannot go through a String that is copied back.
+    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1%, ByVal hWnd2%, <MarshalAs(UnmanagedType.LPStr)> ByVal lpsz1$, <MarshalAs(UnmanagedType.LPStr)> ByVal lpsz2$) As IntPtr
+    Private Declare Function FindWindow% Lib "user32" Alias "FindWindowA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String)
     Private Declare Function EnumChildWindows% Lib "user32" (ByVal hWndParent As IntPtr, ByVal lpEnumFunc As EnumChildProcCallback, ByVal lParam As Integer)
     Private Declare Function GetClassName% Lib "user32" Alias "GetClassNameA" (ByVal hWnd As IntPtr, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer)
     Private Declare Function GetWindowText% Lib "user32" Alias "GetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As String, ByVal cch As Integer)

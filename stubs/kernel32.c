@@ -23,6 +23,14 @@ static char *trim(char *s)
     return s;
 }
 
+/* Mono passes a Declare's String arguments by reference and afterwards decodes as many bytes of
+ * each as it had characters back into it; an argument with multi-byte characters would be cut
+ * mid-character. The arguments that are only read are blanked after use, which keeps that valid. */
+static void blank(const char *s)
+{
+    if (s) memset((char *)s, ' ', strlen(s));
+}
+
 /* Reads the file whole; NULL when it is missing. */
 static char *read_all(const char *path)
 {
@@ -84,6 +92,7 @@ int GetPrivateProfileStringA(const char *section, const char *key, const char *d
     memcpy(buf, found, n);
     buf[n] = 0;
     free(text);
+    blank(section), blank(key), blank(def), blank(file);
     return n;
 }
 
@@ -115,5 +124,6 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
     else if (!done) fprintf(f, "[%s]\r\n%s=%s\r\n", section, key, value);
     fclose(f);
     free(text);
+    blank(section), blank(key), blank(value), blank(file);
     return 1;
 }

@@ -98,12 +98,18 @@ Public NotInheritable Class AppRun
         If waitLoaded Then WaitFor(Function() Ui(Function() Form.Timer1.Enabled), "Form1_Load")
     End Sub
 
+    ''' <summary>Runs fn on the program's thread, as an event of its own would.</summary>
     Public Function Ui(Of T)(fn As Func(Of T)) As T
-        Return DirectCast(Form.Invoke(fn), T)
+        Dim pending As IAsyncResult = Form.BeginInvoke(fn)
+        Assert.True(pending.AsyncWaitHandle.WaitOne(15000), "the program does not answer")
+        Return DirectCast(Form.EndInvoke(pending), T)
     End Function
 
     Public Sub Ui(action As Action)
-        Form.Invoke(action)
+        Ui(Function()
+               action()
+               Return True
+           End Function)
     End Sub
 
     Public ReadOnly Property Ended As Boolean
@@ -134,6 +140,16 @@ Public NotInheritable Class AppRun
     ''' <summary>Moves the pointer, as the user's mouse does.</summary>
     Public Sub MouseTo(x As Integer, y As Integer)
         Ui(Sub() Cursor.Position = New Point(x, y))
+    End Sub
+
+    ''' <summary>Edge hiding on, the window dragged to the top, and hidden there with the mouse away.</summary>
+    Public Sub HideAtTop()
+        Ui(Sub() Form.CheckBox2.Checked = True)
+        MoveWindow(300, 3)
+        WaitFor(Function() Ui(Function() Form.Location) = New Point(300, 0), "the window to snap to the top")
+        MouseTo(1500, 900)
+        Ui(Sub() Form.ycck())
+        WaitFor(Function() Ui(Function() Form.Location.Y) < 0, "the window to hide")
     End Sub
 
     ''' <summary>Closes the window as its close box does, and waits for the program to end.</summary>
