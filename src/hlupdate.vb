@@ -98,6 +98,8 @@ Public Class hlupdate
         Dim httpResponse As HttpWebResponse = httpRequest.GetResponse
         Dim statusCode As String = httpResponse.StatusCode
         If statusCode = "301" Or statusCode = "302" Then '原地址已经转移到一个新的url地址
+            ' Closed, so that the redirect does not keep one of the two connections the download needs.
+            httpResponse.Close()
             Return gethttp(httpResponse.Headers("Location"), "url")
         ElseIf statusCode = "200" Then
             If type = "url" Then

@@ -49,6 +49,12 @@ Public Module Running
         Loop
     End Sub
 
+    ''' <summary>Starts a copy of the program as the README does, a process named jalvedor.</summary>
+    Public Function StartProgram() As Process
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Return Process.Start(New ProcessStartInfo(Path.Combine(folder, "jalvedor"), "jalvedor.exe") With {.WorkingDirectory = folder, .UseShellExecute = False})
+    End Function
+
     ''' <summary>The ids of the shown X windows with this name.</summary>
     Public Function WindowsNamed(name As String) As String()
         Dim lines As String() = Shell("for w in $(xdotool search --onlyvisible --name ''); do echo $w $(xdotool getwindowname $w); done").Split(ChrW(10))

@@ -49,9 +49,4 @@ Public Class StartTests
             Next
         End Try
     End Sub
-
-    Private Function StartProgram() As Process
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
-        Return Process.Start(New ProcessStartInfo(Path.Combine(folder, "jalvedor"), "jalvedor.exe") With {.WorkingDirectory = folder, .UseShellExecute = False})
-    End Function
 End Class
