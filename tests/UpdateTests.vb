@@ -67,23 +67,25 @@ Public Class UpdateTests
     End Function
 
     ''' <summary>The message box that asks whether to update.</summary>
-    Private Shared Function Question(run As AppRun) As Form
-        Dim isQuestion As Func(Of Form, Boolean) = Function(f) TypeOf f IsNot Form1 AndAlso TypeOf f IsNot hlupdate
-        WaitFor(Function() OpenForm(run, isQuestion) IsNot Nothing, "the update question")
-        Return OpenForm(run, isQuestion)
-    End Function
+    Private Shared ReadOnly IsQuestion As Func(Of Form, Boolean) = Function(f) f.Visible AndAlso TypeOf f IsNot Form1 AndAlso TypeOf f IsNot hlupdate
 
     <Fact>
     Public Sub NewerVersionIsShownWithItsNotesAndNoClosesTheUpdater()
         Using server As New Server("9.9.9.9", "9.9.9.9", Certificate)
             Using run As New AppRun(waitLoaded:=False)
-                Dim box As Form = Question(run)
-                Dim updater As Form = OpenForm(run, Function(f) TypeOf f Is hlupdate)
+                WaitFor(Function() OpenForm(run, IsQuestion) IsNot Nothing, "the update question")
+                Dim updater As Form = OpenForm(run, Function(f) TypeOf f Is hlupdate AndAlso Not f.IsDisposed)
                 Dim notes As String = run.Ui(Function() DirectCast(updater, hlupdate).TextBox1.Text)
                 Assert.Contains("检测到新版本：9.9.9.9", notes)
                 Assert.Contains("更新内容：修复了一些问题", notes)
-                run.Ui(Sub() box.DialogResult = DialogResult.No)
-                WaitFor(Function() OpenForm(run, Function(f) TypeOf f Is hlupdate AndAlso f.Visible) Is Nothing, "the updater to close")
+                ' No, given again until the message box has taken it.
+                WaitFor(Function()
+                            Dim box As Form = OpenForm(run, IsQuestion)
+                            If box IsNot Nothing Then run.Ui(Sub() box.DialogResult = DialogResult.No)
+                            Threading.Thread.Sleep(100)
+                            Return box Is Nothing
+                        End Function, "the answer")
+                WaitFor(Function() OpenForm(run, Function(f) TypeOf f Is hlupdate AndAlso Not f.IsDisposed) Is Nothing, "the updater to close")
                 WaitFor(Function() run.Ui(Function() run.Form.Visible AndAlso run.Form.Timer1.Enabled), "the main window")
                 Assert.Contains("/api/pcver/?ver=" & Version.Replace(".", "") & "&os=", server.Log)
                 Assert.Contains("&sid=" & run.Form.sid, server.Log)
@@ -135,7 +137,7 @@ Public Class UpdateTests
     Public Sub UpdaterClosesWhenNoNewerVersionOrNoServer(serverUp As Boolean)
         Using server As Server = If(serverUp, New Server(Version, Version, Certificate), Nothing)
             Using run As New AppRun()
-                Assert.Null(OpenForm(run, Function(f) TypeOf f Is hlupdate AndAlso f.Visible))
+                Assert.Null(OpenForm(run, Function(f) TypeOf f Is hlupdate AndAlso Not f.IsDisposed))
                 If serverUp Then Assert.Contains("/api/pcver/", server.Log)
             End Using
         End Using
