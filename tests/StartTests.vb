@@ -1,5 +1,3 @@
-Imports System.Threading
-
 Public Class StartTests
     <Fact>
     Public Sub StartShowsTheLookupPageAndKeepsTheSessionId()

@@ -16,7 +16,10 @@ Public Class UpdateTests
         Return Path.Combine(folder, "tonekey.pfx")
     End Function
 
-    ''' <summary>The update server of stubs/, started as the README starts it, serving one release.</summary>
+    ''' <summary>
+    ''' The update server of stubs/, started as the README starts it, serving one release (where no
+    ''' download is asked for, any file stands for its zip).
+    ''' </summary>
     Private NotInheritable Class Server
         Implements IDisposable
         Private ReadOnly program As Process
@@ -109,8 +112,6 @@ Public Class UpdateTests
         Dim zip As String = Path.Combine(Running.Folder, "jalvedor-" & ver & ".zip")
         Dim exe As Byte() = File.ReadAllBytes(GetType(UpdateTests).Assembly.Location)
         MakeZip(zip, New Dictionary(Of String, Byte()) From {{"jalvedor.exe", exe.Concat(New Byte(padding - 1) {}).ToArray()}})
-        ' The copy of this exe that a former run started is named jalvedor too.
-        WaitFor(Function() Process.GetProcessesByName("jalvedor").Length = 0, "no copy running")
         Using server As New Server(ver, ver, zip), program As Process = StartProgram()
             Try
                 ' The updater and the question share a title; the question comes last and Yes is its default.
@@ -125,6 +126,8 @@ Public Class UpdateTests
                 Assert.Equal(exe.Length + padding, New FileInfo(Path.Combine(unpacked, "jalvedor.exe")).Length)
                 Assert.True(program.WaitForExit(30000), "the program did not exit")
                 Assert.Contains("GET /download/", server.Log)
+                ' The copy of this exe runs under the same name, and a later start would be refused.
+                WaitFor(Function() Process.GetProcessesByName("jalvedor").Length = 0, "the new version to end")
             Finally
                 If Not program.HasExited Then program.Kill()
             End Try
