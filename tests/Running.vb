@@ -138,9 +138,9 @@ Public NotInheritable Class AppRun
         Return DirectCast(icon.GetValue(Form), NotifyIcon)
     End Function
 
-    ''' <summary>Moves the window through the window manager, as the user drags it.</summary>
-    Public Sub MoveWindow(x As Integer, y As Integer)
-        Shell("xdotool windowmove " & WindowsNamed(Ui(Function() Form.Text)).Single() & " " & x & " " & y)
+    ''' <summary>Moves (windowmove) or sizes (windowsize) the window through the window manager, as the user drags it.</summary>
+    Public Sub Drag(command As String, x As Integer, y As Integer)
+        Shell("xdotool " & command & " " & WindowsNamed(Ui(Function() Form.Text)).Single() & " " & x & " " & y)
     End Sub
 
     ''' <summary>Moves the pointer, as the user's mouse does.</summary>
@@ -151,7 +151,7 @@ Public NotInheritable Class AppRun
     ''' <summary>Edge hiding on, the window dragged to the top, and hidden there with the mouse away.</summary>
     Public Sub HideAtTop()
         Ui(Sub() Form.CheckBox2.Checked = True)
-        MoveWindow(300, 3)
+        Drag("windowmove", 300, 3)
         WaitFor(Function() Ui(Function() Form.Location) = New Point(300, 0), "the window to snap to the top")
         MouseTo(1500, 900)
         Ui(Sub() Form.ycck())

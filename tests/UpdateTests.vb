@@ -121,7 +121,7 @@ Public Class UpdateTests
                             Shell("xdotool windowactivate --sync " & question & " key Return")
                             Return WindowsNamed("自动更新程序").Length < 2
                         End Function, "Yes")
-                WaitFor(Function() File.Exists(record), "the new version to start", 60)
+                WaitFor(Function() File.Exists(record) AndAlso New FileInfo(record).Length > 0, "the new version to start", 60)
                 Assert.Equal(arguments, File.ReadAllText(record))
                 Assert.Equal(exe.Length + padding, New FileInfo(Path.Combine(unpacked, "jalvedor.exe")).Length)
                 Assert.True(program.WaitForExit(30000), "the program did not exit")

@@ -37,7 +37,7 @@ Public Class WindowTests
             ' and the window manager keeps some of its frame there too.
             Dim stays As New Dictionary(Of String, Func(Of Rectangle, Integer)) From {{"T", Function(b) b.Bottom}, {"L", Function(b) b.Right}, {"R", Function(b) screenWidth - b.Left}}
 
-            run.MoveWindow(moved(edge).X, moved(edge).Y)
+            run.Drag("windowmove", moved(edge).X, moved(edge).Y)
             WaitFor(Function() run.Ui(Function() run.Form.Location) = snapped(edge), "the window to snap to the edge")
             ' The mouse enters the window, over no control, and leaves it.
             Dim inside As Point = run.Ui(Function() run.Form.PointToScreen(New Point(3, 3)))
@@ -108,13 +108,14 @@ Public Class WindowTests
     <Fact>
     Public Sub WindowKeepsItsMinimumSizeAndHidesTheButtonsWhenNarrow()
         Using run As New AppRun()
-            run.Ui(Sub() run.Form.Size = New Size(200, 200))
+            run.Drag("windowsize", 200, 200)
             WaitFor(Function() run.Ui(Function() run.Form.Size) = New Size(350, 435), "the minimum size")
             Assert.False(run.Ui(Function() run.Form.Button1.Visible OrElse run.Form.Button2.Visible))
             Assert.Equal(350 - 95, run.Ui(Function() run.Form.CheckBox2.Left))
-            run.Ui(Sub() run.Form.Width = 600)
-            WaitFor(Function() run.Ui(Function() run.Form.Button1.Visible AndAlso run.Form.Button2.Visible), "the buttons")
-            Assert.Equal(600 - 95, run.Ui(Function() run.Form.CheckBox2.Left))
+            run.Drag("windowsize", 600, 500)
+            WaitFor(Function() run.Ui(Function() run.Form.Width) > 600, "the window to widen")
+            Assert.True(run.Ui(Function() run.Form.Button1.Visible AndAlso run.Form.Button2.Visible))
+            Assert.Equal(run.Ui(Function() run.Form.Width) - 95, run.Ui(Function() run.Form.CheckBox2.Left))
         End Using
     End Sub
 End Class

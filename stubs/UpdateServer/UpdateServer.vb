@@ -50,19 +50,24 @@ Module UpdateServer
                     head = ReadHead(stream)
                     scheme = "https"
                 End If
-                Answer(stream, head, scheme)
-                stream.Flush()
+                ' Kept alive: the client may send its next request on the same connection.
+                Do While head IsNot Nothing
+                    Answer(stream, head, scheme)
+                    stream.Flush()
+                    head = ReadHead(stream)
+                Loop
             End Using
         Catch ex As Exception
             Console.WriteLine("error: " & ex.Message)
         End Try
     End Sub
 
-    ' The request line and headers, up to the blank line.
+    ' The request line and headers, up to the blank line; Nothing when the client has closed.
     Private Function ReadHead(stream As Stream) As String()
         Dim bytes As New List(Of Byte)
         Do
             Dim b As Integer = stream.ReadByte()
+            If b < 0 AndAlso bytes.Count = 0 Then Return Nothing
             If b < 0 Then Throw New IOException("connection closed")
             bytes.Add(CByte(b))
         Loop Until bytes.Count >= 4 AndAlso bytes(bytes.Count - 1) = 10 AndAlso bytes(bytes.Count - 3) = 10
@@ -88,9 +93,7 @@ Module UpdateServer
     End Sub
 
     Private Sub Send(stream As Stream, status As String, headers As String, body As Byte())
-        If Not status.StartsWith("200 Connection") Then
-            headers &= "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf
-        End If
+        If Not status.StartsWith("200 Connection") Then headers &= "Content-Length: " & body.Length & vbCrLf
         Dim head As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf & headers & vbCrLf)
         stream.Write(head, 0, head.Length)
         stream.Write(body, 0, body.Length)
