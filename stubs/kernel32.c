@@ -48,6 +48,15 @@ static char *read_all(const char *path)
     return text;
 }
 
+/* Ends the line that starts at line, and gives the start of the next. */
+static char *cut_line(char *line)
+{
+    char *next = line + strcspn(line, "\r\n");
+    if (*next == '\r') *next++ = 0;
+    if (*next == '\n') *next++ = 0;
+    return next;
+}
+
 /* Is this line "[section]"? */
 static int is_section(char *line, const char *section)
 {
@@ -79,9 +88,7 @@ int GetPrivateProfileStringA(const char *section, const char *key, const char *d
     text = read_all(path);
     end = text ? text + strlen(text) : NULL;
     for (line = text; line < end; line = next) {
-        next = line + strcspn(line, "\r\n");
-        if (*next == '\r') *next++ = 0;
-        if (*next == '\n') *next++ = 0;
+        next = cut_line(line);
         int s = is_section(line, section);
         if (s) in_section = s > 0;
         else if (in_section && is_key(line, key, &value)) { found = value; break; }
@@ -108,9 +115,7 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
     f = fopen(path, "wb");
     if (!f) { free(text); return 0; }
     for (line = text; line < end; line = next) {
-        next = line + strcspn(line, "\r\n");
-        if (*next == '\r') *next++ = 0;
-        if (*next == '\n') *next++ = 0;
+        next = cut_line(line);
         copy = strdup(line);
         int s = is_section(copy, section);
         strcpy(copy, line);

@@ -32,13 +32,20 @@ Public Module Running
         listener.Stop()
     End Function
 
+    ''' <summary>The settings file of the runs in this process (Form1.inipath).</summary>
+    Private ReadOnly Property SettingsFile As String
+        Get
+            Return Path.Combine(Application.UserAppDataPath, "hldyjd.db")
+        End Get
+    End Property
+
     ''' <summary>Starts the next run with no settings file: a first run.</summary>
     Public Sub ClearSettings()
-        File.Delete(Path.Combine(Application.UserAppDataPath, "hldyjd.db"))
+        File.Delete(SettingsFile)
     End Sub
 
     Public Sub WriteSettings(ParamArray lines As String())
-        File.WriteAllLines(Path.Combine(Application.UserAppDataPath, "hldyjd.db"), {"[config]"}.Concat(lines))
+        File.WriteAllLines(SettingsFile, {"[config]"}.Concat(lines))
     End Sub
 
     Public Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 15)
