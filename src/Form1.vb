@@ -227,13 +227,18 @@ Public Class Form1
                 keyword = keyword & keyword & keyword & keyword & keyword & keyword
                 keyword = Split(keyword, "-酷狗音乐")(1)
                 ' Splits at the last "-", so "a-b" becomes "a - b" and any dash inside the first
-                ' part stays there.
-                keyword = keyword.Substring(0, keyword.LastIndexOf("-")) & " - " & keyword.Substring(keyword.LastIndexOf("-") + 1)
+                ' part stays there; a song name without an artist stays as it is.
+                If keyword.LastIndexOf("-") >= 0 Then
+                    keyword = keyword.Substring(0, keyword.LastIndexOf("-")) & " - " & keyword.Substring(keyword.LastIndexOf("-") + 1)
+                End If
             ElseIf type = "kwmusicmaindlg" Then
                 keyword = keyword & keyword & keyword & keyword & keyword & keyword
                 keyword = Split(keyword, "-酷我音乐")(1)
-                ' Swaps around the last "-": "song-artist" becomes "artist - song".
-                keyword = keyword.Substring(keyword.LastIndexOf("-") + 1) & " - " & keyword.Substring(0, keyword.LastIndexOf("-"))
+                ' Swaps around the last "-": "song-artist" becomes "artist - song"; a song name
+                ' without an artist stays as it is.
+                If keyword.LastIndexOf("-") >= 0 Then
+                    keyword = keyword.Substring(keyword.LastIndexOf("-") + 1) & " - " & keyword.Substring(0, keyword.LastIndexOf("-"))
+                End If
 
             Else
                 keyword = keyword.Substring(keyword.LastIndexOf("-") + 1) & " - " & keyword.Substring(0, keyword.LastIndexOf("-"))

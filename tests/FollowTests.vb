@@ -23,7 +23,7 @@ Public Class FollowTests
         End Using
     End Sub
 
-    ''' <summary>Each player's title becomes "artist - song", cut at a bracket, without "?".</summary>
+    ''' <summary>Each player's title becomes "artist - song" (the song alone where it has no artist), cut at a bracket, without "?".</summary>
     <Theory>
     <InlineData("酷狗音乐", "kugou_ui", "歌手 - 歌名 - 酷狗音乐")>
     <InlineData("酷我音乐", "kwmusicmaindlg", "歌名-歌手-酷我音乐")>
@@ -32,11 +32,13 @@ Public Class FollowTests
     <InlineData("QQ音乐", "TXGuiFoundation", "歌名(Live) - 歌手")>
     <InlineData("QQ音乐", "TXGuiFoundation", "歌名（伴奏版） - 歌手")>
     <InlineData("QQ音乐", "TXGuiFoundation", "歌名? - 歌手")>
-    Public Sub TitleBecomesArtistAndSong(player As String, windowClass As String, title As String)
+    <InlineData("酷狗音乐", "kugou_ui", "歌名 - 酷狗音乐", "歌名")>
+    <InlineData("酷我音乐", "kwmusicmaindlg", "歌名-酷我音乐", "歌名")>
+    Public Sub TitleBecomesArtistAndSong(player As String, windowClass As String, title As String, Optional expected As String = "歌手 - 歌名")
         ShowWindows(windowClass & "|" & title & "|1")
         Using run As New AppRun()
             run.Ui(Sub() run.Form.ComboBox1.Text = player)
-            WaitFor(Function() run.Url() = Site & "#歌手 - 歌名", "歌手 - 歌名")
+            WaitFor(Function() run.Url() = Site & "#" & expected, expected)
         End Using
     End Sub
 
