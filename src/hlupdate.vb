@@ -8,6 +8,7 @@ Imports ICSharpCode.SharpZipLib.Zip
 
 Public Class hlupdate
     Dim zt As String = ""
+    Dim downloaded As Boolean = False
     Dim ver As String = ""
     Dim pcver As String = My.Application.Info.Version.ToString
     Dim osver As Long = Environment.OSVersion.Version.Major
@@ -24,7 +25,7 @@ Public Class hlupdate
             If InStr(temp, "hlupdate") > 0 Then
                 Dim tempjs As JObject = JsonConvert.DeserializeObject(temp)
                 ver = tempjs("hlupdate")("ver").ToString
-                If CInt(Replace(tempjs("hlupdate")("upver").ToString, ".", "")) > CInt(Replace(pcver, ".", "")) Then
+                If New Version(tempjs("hlupdate")("upver").ToString) > New Version(pcver) Then
                     Me.Show()
                     Dbug("检测到新版本：" & ver)
                     Dbug("更新内容：" & tempjs("hlupdate")("info").ToString)
@@ -42,9 +43,13 @@ Public Class hlupdate
                                 Dim tempzip As String = System.IO.Path.GetTempPath & "brivatec_upfile" & ver & ".zip"
                                 Dim wc As New WebClient
                                 AddHandler wc.DownloadProgressChanged, New DownloadProgressChangedEventHandler(AddressOf Download_ProgressChanged)
+                                AddHandler wc.DownloadFileCompleted, AddressOf Download_Completed
                                 wc.DownloadFileAsync(New Uri(url1), tempzip)
                                 zt = "down"
                                 Timer1.Enabled = True
+                            Else
+                                Form1.Show()
+                                Me.Close()
                             End If
                         End If
                     Else
@@ -63,7 +68,7 @@ Public Class hlupdate
         Dim tmp As String = ProgressBar1.Value.ToString
         If zt = "down" Then
             Dbug("正在下载更新包" & tmp & "%")
-            If tmp = "100" Then
+            If downloaded Then
                 Dbug("读取版本文件：" & ver)
                 Timer1.Enabled = False
                 If DecompressZip(System.IO.Path.GetTempPath & "brivatec_upfile" & ver & ".zip", System.IO.Path.GetTempPath & "brivatec_upfile" & ver & "\") = True Then
@@ -84,10 +89,22 @@ Public Class hlupdate
 
     Public Sub Download_ProgressChanged(ByVal sender As System.Object, ByVal e As System.Net.DownloadProgressChangedEventArgs)
         Try
-            ProgressBar1.Value = Math.Round(e.BytesReceived / e.TotalBytesToReceive * 100, 0, MidpointRounding.AwayFromZero)
+            ProgressBar1.Value = e.ProgressPercentage
         Catch ex As Exception
             MessageBox.Show("更新文件下载出错，请到网站上下载更新包")
         End Try
+    End Sub
+
+    '下载结束：成功才解压，出错则提示并关闭
+    Private Sub Download_Completed(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
+        If e.Error Is Nothing Then
+            downloaded = True
+        Else
+            Timer1.Enabled = False
+            MessageBox.Show("更新文件下载出错，请到网站上下载更新包")
+            Form1.Show()
+            Me.Close()
+        End If
     End Sub
 
     '获取更新文件信息
@@ -103,12 +120,15 @@ Public Class hlupdate
             Return gethttp(httpResponse.Headers("Location"), "url")
         ElseIf statusCode = "200" Then
             If type = "url" Then
+                httpResponse.Close()
                 Return url
             Else
-                Dim stream As New StreamReader(httpResponse.GetResponseStream())
-                Return stream.ReadToEnd
+                Using stream As New StreamReader(httpResponse.GetResponseStream())
+                    Return stream.ReadToEnd
+                End Using
             End If
         Else
+            httpResponse.Close()
             If type = "url" Then
                 MessageBox.Show("更新文件下载出错，请到网站上下载更新包")
             End If
@@ -130,6 +150,9 @@ Public Class hlupdate
         Try
             p = Process.Start(info)
         Catch ex As Win32Exception
+            MessageBox.Show("更新程序启动失败，请到网站上下载更新包")
+            Form1.Show()
+            Me.Close()
             Return
         End Try
         If Not p.HasExited Then ' 判断进程是否启动

@@ -72,14 +72,17 @@ Public Class UpdateTests
     ''' <summary>The message box that asks whether to update.</summary>
     Private Shared ReadOnly IsQuestion As Func(Of Form, Boolean) = Function(f) f.Visible AndAlso TypeOf f IsNot Form1 AndAlso TypeOf f IsNot hlupdate
 
-    <Fact>
-    Public Sub NewerVersionIsShownWithItsNotesAndNoClosesTheUpdater()
-        Using server As New Server("9.9.9.9", "9.9.9.9", Certificate)
+    ''' <summary>Newer than 1.0.0.0, also where the numbers have other lengths (1.0.1).</summary>
+    <Theory>
+    <InlineData("9.9.9.9")>
+    <InlineData("1.0.1")>
+    Public Sub NewerVersionIsShownWithItsNotesAndNoClosesTheUpdater(upver As String)
+        Using server As New Server(upver, upver, Certificate)
             Using run As New AppRun(waitLoaded:=False)
                 WaitFor(Function() OpenForm(run, IsQuestion) IsNot Nothing, "the update question")
                 Dim updater As Form = OpenForm(run, Function(f) TypeOf f Is hlupdate AndAlso Not f.IsDisposed)
                 Dim notes As String = run.Ui(Function() DirectCast(updater, hlupdate).TextBox1.Text)
-                Assert.Contains("检测到新版本：9.9.9.9", notes)
+                Assert.Contains("检测到新版本：" & upver, notes)
                 Assert.Contains("更新内容：修复了一些问题", notes)
                 ' No, given again until the message box has taken it.
                 WaitFor(Function()
@@ -94,6 +97,17 @@ Public Class UpdateTests
                 Assert.Contains("&sid=" & run.Form.sid, server.Log)
             End Using
         End Using
+    End Sub
+
+    ''' <summary>Yes to the question of a program started as a process of its own.</summary>
+    Private Shared Sub AnswerYes()
+        ' The updater and the question share a title; the question comes last and Yes is its default.
+        WaitFor(Function() WindowsNamed("自动更新程序").Length = 2, "the update question")
+        Dim question As String = WindowsNamed("自动更新程序").OrderBy(Function(id) CLng(id)).Last()
+        WaitFor(Function()
+                    Shell("xdotool windowactivate --sync " & question & " key Return")
+                    Return WindowsNamed("自动更新程序").Length < 2
+                End Function, "Yes")
     End Sub
 
     ''' <summary>
@@ -114,13 +128,7 @@ Public Class UpdateTests
         MakeZip(zip, New Dictionary(Of String, Byte()) From {{"jalvedor.exe", exe.Concat(New Byte(padding - 1) {}).ToArray()}})
         Using server As New Server(ver, ver, zip), program As Process = StartProgram()
             Try
-                ' The updater and the question share a title; the question comes last and Yes is its default.
-                WaitFor(Function() WindowsNamed("自动更新程序").Length = 2, "the update question")
-                Dim question As String = WindowsNamed("自动更新程序").OrderBy(Function(id) CLng(id)).Last()
-                WaitFor(Function()
-                            Shell("xdotool windowactivate --sync " & question & " key Return")
-                            Return WindowsNamed("自动更新程序").Length < 2
-                        End Function, "Yes")
+                AnswerYes()
                 WaitFor(Function() File.Exists(record) AndAlso New FileInfo(record).Length > 0, "the new version to start", 60)
                 Assert.Equal(arguments, File.ReadAllText(record))
                 Assert.Equal(exe.Length + padding, New FileInfo(Path.Combine(unpacked, "jalvedor.exe")).Length)
@@ -130,6 +138,34 @@ Public Class UpdateTests
                 WaitFor(Function() Process.GetProcessesByName("jalvedor").Length = 0, "the new version to end")
             Finally
                 If Not program.HasExited Then program.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Yes, and the download fails: the zip's place in the temp folder is taken by a folder. The
+    ''' failure is shown, and once it is answered the updater closes and the program runs on. A
+    ''' process of its own, as Mono's WinForms hands the download's events to the thread of a
+    ''' process's first run.
+    ''' </summary>
+    <Fact>
+    Public Sub FailedDownloadIsReportedAndTheUpdaterCloses()
+        Dim taken As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "brivatec_upfile9.9.9.6.zip")).FullName
+        Using server As New Server("9.9.9.6", "9.9.9.6", Certificate), program As Process = StartProgram()
+            Try
+                AnswerYes()
+                ' Return, given until the failure's message box has taken it.
+                WaitFor(Function()
+                            Shell("xdotool key Return")
+                            Threading.Thread.Sleep(200)
+                            Return WindowsNamed("自动更新程序").Length = 0
+                        End Function, "the updater to close")
+                Assert.Contains("GET /files/", server.Log)
+                Assert.False(program.HasExited)
+            Finally
+                If Not program.HasExited Then program.Kill()
+                program.WaitForExit()
+                Directory.Delete(taken)
             End Try
         End Using
     End Sub
