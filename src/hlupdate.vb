@@ -65,9 +65,8 @@ Public Class hlupdate
     End Sub
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        Dim tmp As String = ProgressBar1.Value.ToString
         If zt = "down" Then
-            Dbug("正在下载更新包" & tmp & "%")
+            Dbug("正在下载更新包" & ProgressBar1.Value & "%")
             If downloaded Then
                 Dbug("读取版本文件：" & ver)
                 Timer1.Enabled = False
@@ -113,12 +112,12 @@ Public Class hlupdate
         Dim httpRequest As HttpWebRequest = HttpWebRequest.Create(url)
         httpRequest.AllowAutoRedirect = False
         Dim httpResponse As HttpWebResponse = httpRequest.GetResponse
-        Dim statusCode As String = httpResponse.StatusCode
-        If statusCode = "301" Or statusCode = "302" Then '原地址已经转移到一个新的url地址
+        Dim statusCode As HttpStatusCode = httpResponse.StatusCode
+        If statusCode = HttpStatusCode.MovedPermanently Or statusCode = HttpStatusCode.Found Then '原地址已经转移到一个新的url地址
             ' Closed, so that the redirect does not keep one of the two connections the download needs.
             httpResponse.Close()
             Return gethttp(httpResponse.Headers("Location"), "url")
-        ElseIf statusCode = "200" Then
+        ElseIf statusCode = HttpStatusCode.OK Then
             If type = "url" Then
                 httpResponse.Close()
                 Return url
@@ -163,7 +162,6 @@ Public Class hlupdate
 
 #Region "解压程序集"
     Public Shared Function DecompressZip(ByVal zipPath As String, ByVal folderPath As String, Optional ByVal password As String = Nothing, Optional ByVal overwrite As Boolean = True) As Boolean
-        Dim result As Boolean
         Dim zipInStream As New ZipInputStream(System.IO.File.OpenRead(zipPath))
         If password <> Nothing Then
             zipInStream.Password = password
@@ -213,10 +211,9 @@ Public Class hlupdate
                 End If
             End If
         Loop
-        result = True
         zipInStream.Close()
 
-        Return result
+        Return True
     End Function
 #End Region
 
