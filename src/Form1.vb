@@ -16,16 +16,16 @@ Public Class Form1
     ''' 获取数据
     ''' </summary>
     ''' <param name="Section"></param>
-    ''' <param name="AppName"></param>
+    ''' <param name="Key"></param>
     ''' <param name="lpDefault"></param>
     ''' <param name="FileName"></param>
     ''' <returns></returns>
-    Public Function GetINI(Section As String, AppName As String, lpDefault As String, FileName As String) As String
+    Public Function GetINI(Section As String, Key As String, lpDefault As String, FileName As String) As String
         Dim sTmp As String
         ' Pads the buffer to 256 characters, and Len(sTmp) tells the API its size.
         sTmp = LSet(sTmp, 256)
         GetINI = ""
-        GetPrivateProfileString(Section, AppName, lpDefault, sTmp, Len(sTmp), FileName)
+        GetPrivateProfileString(Section, Key, lpDefault, sTmp, Len(sTmp), FileName)
         ' The API writes a null terminator, so the value is everything before the first
         ' vbNullChar.
         GetINI = Microsoft.VisualBasic.Left(sTmp, InStr(sTmp, vbNullChar) - 1)
@@ -34,12 +34,12 @@ Public Class Form1
     ''' 写入数据
     ''' </summary>
     ''' <param name="Section"></param>
-    ''' <param name="AppName"></param>
-    ''' <param name="lpDefault"></param>
+    ''' <param name="Key"></param>
+    ''' <param name="Value"></param>
     ''' <param name="FileName"></param>
     ''' <returns></returns>
-    Public Function WriteINI(Section As String, AppName As String, lpDefault As String, FileName As String) As Long
-        WriteINI = WritePrivateProfileString(Section, AppName, lpDefault, FileName)
+    Public Function WriteINI(Section As String, Key As String, Value As String, FileName As String) As Long
+        WriteINI = WritePrivateProfileString(Section, Key, Value, FileName)
     End Function
     Private Delegate Function EnumChildProcCallback(ByVal hWnd As IntPtr, ByVal lParam As Integer) As Boolean
     Public Declare Function IsWindowVisible Lib "user32" (ByVal hwnd As IntPtr) As Integer
@@ -94,10 +94,8 @@ Public Class Form1
         End Try
         Dim h = New hlupdate()
         h.Show()
-        Dim coWidth As Integer
         Dim coHeight As Integer
         coHeight = System.Windows.Forms.SystemInformation.PrimaryMonitorSize.Height    '屏幕的高度
-        coWidth = 0
 
         Me.m_coHeight = coHeight
         Me.m_coWidth = 0
@@ -322,8 +320,6 @@ Public Class Form1
             ' ycs 1 asks for a hide check. ycck sets 0 after hiding, and xsck sets 2, which holds
             ' the window open until the mouse leaves or the next tick with a player chosen.
             ycs = 1
-            Dim sClass As String     '子窗体类
-            Dim sTitle As String    '子窗体标题
             Dim hwnd As Integer        '父窗体句柄
             Dim hWndC As IntPtr    '子窗体句柄
             '遍历所有窗体
