@@ -193,11 +193,11 @@ Public Class hlupdate
                     Directory.CreateDirectory(filePath)
                 End If
             ElseIf (entry.IsFile) Then
-                If ((Not File.Exists(filePath)) OrElse (File.Exists(filePath) And [overwrite])) Then
+                If ((Not File.Exists(filePath)) OrElse (File.Exists(filePath) And overwrite)) Then
                     Dim fileStream As FileStream = File.Create(filePath)
                     Dim size As Integer
                     Const BUFFER_SIZE As Integer = 2048
-                    Dim buffer As Byte() = New [Byte](BUFFER_SIZE) {}
+                    Dim buffer As Byte() = New Byte(BUFFER_SIZE) {}
 
                     Do
                         size = zipInStream.Read(buffer, 0, buffer.Length)
